@@ -41,16 +41,16 @@ Public Class mRegistry
                 Case rk Is Registry.CurrentUser : function_return = "CURRENT_USER"
                 Case rk Is Registry.LocalMachine : function_return = "MACHINE"
             End Select
-            ' For example, "HKLM\Software\A" gives "MACHINE\Software\A".
-            function_return &= "\" & SubKeyPath(KeyPath)
+            ' For example, "HKLM\Software\A" gives "MACHINE\Software\A", and "HKLM" gives "MACHINE".
+            If KeyPath.Contains("\") Then function_return &= "\" & SubKeyPath(KeyPath)
             Return function_return
         End Function
-        Public Shared Function getRegKey(ByVal KeyPath As String) As RegistryKey
+        Public Shared Function getRegKey(ByVal KeyPath As String, Optional ByVal Writable As Boolean = True) As RegistryKey
             Dim rk As Microsoft.Win32.RegistryKey = getRootKey(KeyPath)
             If rk Is Nothing Then Return Nothing
-            ' Opens the key writable, so the existence checks and reads that use this also need
-            ' write access.
-            Return rk.OpenSubKey(SubKeyPath(KeyPath), True)
+            ' Opens the key writable unless asked not to, so the existence checks and reads, which
+            ' pass False, need only read access.
+            Return rk.OpenSubKey(SubKeyPath(KeyPath), Writable)
         End Function
         Public Shared Function getRegKeyForChangePermission(ByVal KeyPath As String) As RegistryKey
             Dim rk As Microsoft.Win32.RegistryKey = getRootKey(KeyPath)
@@ -72,7 +72,9 @@ Public Class mRegistry
         Try
             ' An existing key counts as a failure, so CreateKey is not idempotent.
             If isKeyExist(KeyPath) Then LastFailed = True : Exit Sub
-            If rk.CreateSubKey(Helper.SubKeyPath(KeyPath)) Is Nothing Then LastFailed = True : Exit Sub
+            Dim newKey As Microsoft.Win32.RegistryKey = rk.CreateSubKey(Helper.SubKeyPath(KeyPath))
+            If newKey Is Nothing Then LastFailed = True : Exit Sub
+            newKey.Close()
             rk.Close()
         Catch ex As Exception : HandleEx(ex)
         End Try
@@ -95,8 +97,11 @@ Public Class mRegistry
             Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath)
             If pKey Is Nothing Then LastFailed = True : Exit Sub
             ' Passing True makes a missing value throw, which HandleEx records as a failure.
-            pKey.DeleteValue(ValueName, True)
-            pKey.Close()
+            Try
+                pKey.DeleteValue(ValueName, True)
+            Finally
+                pKey.Close()
+            End Try
         Catch ex As Exception : HandleEx(ex)
         End Try
     End Sub
@@ -115,7 +120,7 @@ Public Class mRegistry
     Public Shared Function GetValueNameList(ByVal KeyPath As String) As List(Of String)
         LastFailed = False
         Try
-            Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath)
+            Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath, False)
             If pKey Is Nothing Then LastFailed = True : Return Nothing
 
             Dim result As New List(Of String)
@@ -134,9 +139,11 @@ Public Class mRegistry
             ' The check is case-insensitive. A missing value sets LastFailed, so it can be told
             ' apart from a stored value that reads back as Nothing.
             If Not isValueExist(KeyPath, ValueName) Then LastFailed = True : Return Nothing
-            Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath)
+            Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath, False)
             If pKey Is Nothing Then LastFailed = True : Return Nothing
-            Return pKey.GetValue(ValueName)
+            Dim result As Object = pKey.GetValue(ValueName)
+            pKey.Close()
+            Return result
         Catch ex As Exception : HandleEx(ex)
         End Try
         Return Nothing
@@ -155,8 +162,9 @@ Public Class mRegistry
     Public Shared Function isKeyExist(ByVal KeyPath As String) As Boolean
         LastFailed = False
         Try
-            Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath)
+            Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath, False)
             If pKey Is Nothing Then Return False
+            pKey.Close()
             Return True
         Catch ex As Exception : HandleEx(ex)
         End Try
@@ -165,16 +173,17 @@ Public Class mRegistry
     Public Shared Function isValueExist(ByVal KeyPath As String, ByVal ValueName As String, Optional ByVal CaseSensitive As Boolean = False) As Boolean
         LastFailed = False
         Try
-            Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath)
+            Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath, False)
             If pKey Is Nothing Then LastFailed = True : Return False
             For Each name As String In pKey.GetValueNames
                 If CaseSensitive Then
-                    If name = ValueName Then Return True
+                    If name = ValueName Then pKey.Close() : Return True
                 Else
                     ' Case-insensitive comparison, so "Path" matches "PATH".
-                    If name.ToUpper = ValueName.ToUpper Then Return True
+                    If name.ToUpper = ValueName.ToUpper Then pKey.Close() : Return True
                 End If
             Next
+            pKey.Close()
         Catch ex As Exception : HandleEx(ex)
         End Try
         Return False
