@@ -33,17 +33,17 @@ Public Class mRegistry
         Public Shared Function NativeKeyPath(ByVal KeyPath As String) As String
             Dim rk As RegistryKey = getRootKey(KeyPath)
             If rk Is Nothing Then Return Nothing
-            Dim function_return As String = ""
+            Dim result As String = ""
             Select Case True
                 ' Compares by reference against the shared root keys, so the Select Case picks
                 ' exactly one branch.
-                Case rk Is Registry.ClassesRoot : function_return = "CLASSES_ROOT"
-                Case rk Is Registry.CurrentUser : function_return = "CURRENT_USER"
-                Case rk Is Registry.LocalMachine : function_return = "MACHINE"
+                Case rk Is Registry.ClassesRoot : result = "CLASSES_ROOT"
+                Case rk Is Registry.CurrentUser : result = "CURRENT_USER"
+                Case rk Is Registry.LocalMachine : result = "MACHINE"
             End Select
             ' For example, "HKLM\Software\A" gives "MACHINE\Software\A", and "HKLM" gives "MACHINE".
-            If KeyPath.Contains("\") Then function_return &= "\" & SubKeyPath(KeyPath)
-            Return function_return
+            If KeyPath.Contains("\") Then result &= "\" & SubKeyPath(KeyPath)
+            Return result
         End Function
         Public Shared Function getRegKey(ByVal KeyPath As String, Optional ByVal Writable As Boolean = True) As RegistryKey
             Dim rk As Microsoft.Win32.RegistryKey = getRootKey(KeyPath)
