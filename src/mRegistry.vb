@@ -175,15 +175,18 @@ Public Class mRegistry
         Try
             Dim pKey As Microsoft.Win32.RegistryKey = Helper.getRegKey(KeyPath, False)
             If pKey Is Nothing Then LastFailed = True : Return False
-            For Each name As String In pKey.GetValueNames
-                If CaseSensitive Then
-                    If name = ValueName Then pKey.Close() : Return True
-                Else
-                    ' Case-insensitive comparison, so "Path" matches "PATH".
-                    If name.ToUpper = ValueName.ToUpper Then pKey.Close() : Return True
-                End If
-            Next
-            pKey.Close()
+            Try
+                For Each name As String In pKey.GetValueNames
+                    If CaseSensitive Then
+                        If name = ValueName Then Return True
+                    Else
+                        ' Case-insensitive comparison, so "Path" matches "PATH".
+                        If name.ToUpper = ValueName.ToUpper Then Return True
+                    End If
+                Next
+            Finally
+                pKey.Close()
+            End Try
         Catch ex As Exception : HandleEx(ex)
         End Try
         Return False
